@@ -70,7 +70,7 @@ Module Usage
     End Function
 
     ''' <summary>
-    ''' Counts 1, 3 and 5 average 3.0; a missing file gives 0.
+    ''' Counts 1, 3 and 5 average 3.0; a missing file, or one with no searches left, gives 0.
     ''' </summary>
     Public Function GetAverageCount(ByVal FilePath As String) As Double
         'Create XMLDocument
@@ -96,6 +96,7 @@ Module Usage
         Next
 
         'Divide count by searches for average
+        If searches = 0 Then Return 0
         Return total / searches
 
     End Function

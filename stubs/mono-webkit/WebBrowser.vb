@@ -139,7 +139,16 @@ Namespace Mono.WebKit
                 End Sub)
         End Sub
 
+        ' A fault of the program's handlers goes where the window's own faults go, as it would from a real engine
         Private Sub Show(loaded As Node, place As Integer)
+            Try
+                ShowPage(loaded, place)
+            Catch ex As System.Exception
+                Application.OnThreadException(ex)
+            End Try
+        End Sub
+
+        Private Sub ShowPage(loaded As Node, place As Integer)
             If place < 0 Then
                 History.RemoveRange(Position + 1, History.Count - Position - 1)
                 History.Add(loaded.Address)
