@@ -142,24 +142,20 @@ Namespace Mono.WebKit
         ' A fault of the program's handlers goes where the window's own faults go, as it would from a real engine
         Private Sub Show(loaded As Node, place As Integer)
             Try
-                ShowPage(loaded, place)
+                If place < 0 Then
+                    History.RemoveRange(Position + 1, History.Count - Position - 1)
+                    History.Add(loaded.Address)
+                    place = History.Count - 1
+                End If
+                Position = place
+                Page = loaded
+                Shown = -1
+                RaiseEvent LoadStarted(Me, New LoadStartedEventArgs(loaded.Address, Nothing))
+                RaiseEvent LoadCommited(Me, New LoadCommitedEventArgs(loaded.Address))
+                RaiseEvent LoadFinished(Me, New LoadFinishedEventArgs(loaded.Address))
             Catch ex As System.Exception
                 Application.OnThreadException(ex)
             End Try
-        End Sub
-
-        Private Sub ShowPage(loaded As Node, place As Integer)
-            If place < 0 Then
-                History.RemoveRange(Position + 1, History.Count - Position - 1)
-                History.Add(loaded.Address)
-                place = History.Count - 1
-            End If
-            Position = place
-            Page = loaded
-            Shown = -1
-            RaiseEvent LoadStarted(Me, New LoadStartedEventArgs(loaded.Address, Nothing))
-            RaiseEvent LoadCommited(Me, New LoadCommitedEventArgs(loaded.Address))
-            RaiseEvent LoadFinished(Me, New LoadFinishedEventArgs(loaded.Address))
         End Sub
 
         ' Runs each window.external.Name(arguments) call of the address; the page's own functions are left out
