@@ -84,7 +84,7 @@ Namespace Mono.WebKit
         End Sub
 
         ' Reads a start tag with its attributes (quoted, unquoted or bare, with or without space between them)
-        Private Function ReadElement(html As String, p As Integer, open As List(Of Node)) As Integer
+        Private Shared Function ReadElement(html As String, p As Integer, open As List(Of Node)) As Integer
             Dim start As Integer = p
             Do While p < html.Length AndAlso Not Char.IsWhiteSpace(html(p)) AndAlso html(p) <> ">"c AndAlso html(p) <> "/"c
                 p += 1
