@@ -6,9 +6,12 @@ Public Class CityFetchWorker
 
     Public Sub CityFetch()
         Dim tmpPost As New CLPost(getHTMLContentGZip(PostLink), PostLink, City, Cat, Subcat)
-        If (CLPostObjsList.IndexOfKey(tmpPost.ID) < 0) Then
-            CLPostObjsList.Add(tmpPost.ID, tmpPost)
-        End If
+        ' One fetch thread a post: the shared list takes one Add at a time
+        SyncLock CLPostObjsList
+            If (CLPostObjsList.IndexOfKey(tmpPost.ID) < 0) Then
+                CLPostObjsList.Add(tmpPost.ID, tmpPost)
+            End If
+        End SyncLock
         If tmpPost.Image <> "" Then
             ProgressPictureInjection(tmpPost)
         End If
