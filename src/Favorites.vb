@@ -88,14 +88,14 @@ Module Favorites
             For Each PostNode In FavoriteDoc.SelectNodes("//post[subcat='" & tmpSubcat & "']")
                 tmpTitle = PostNode("title").InnerText
                 tmpImgLink = HtmlText(PostNode("image").InnerText)
-                tmpURL = HtmlText(PostNode("link").InnerText)
+                tmpURL = PostNode("link").InnerText
                 tmpBody = PostNode("body").InnerText
                 tmpCity = HtmlText(PostNode("city").InnerText)
                 tmpPostID = PostNode("id").InnerText
                 tmpTitle = tmpTitle.Replace("'", "`").Replace("""", "``")
                 tmpBody = Replace(Replace(tmpBody.Replace("'", "`").Replace("""", "`"), vbLf, ""), vbCr, "")
                 Result = Result & "<div class='item' id='D" & tmpPostID & "'>" & vbCrLf
-                Result = Result & "<img class='thumb' src='" & tmpImgLink & "' alt='click me to see more - " & tmpTitle & " - " & tmpCity & "' onmouseover='this.style.border=""2px dashed #FF6600""' onmouseout='this.style.border=""2px dashed gray""' onclick='Y=mouseY();X=mouseX();ShowPreview2(this,""" & tmpTitle & """,""" & tmpImgLink & """,""" & tmpBody & """,""" & tmpURL & """)' />"
+                Result = Result & "<img class='thumb' src='" & tmpImgLink & "' alt='click me to see more - " & tmpTitle & " - " & tmpCity & "' onmouseover='this.style.border=""2px dashed #FF6600""' onmouseout='this.style.border=""2px dashed gray""' onclick='Y=mouseY();X=mouseX();ShowPreview2(this,""" & EncodeJsArgument(tmpTitle) & """,""" & EncodeJsArgument(PostNode("image").InnerText) & """,""" & EncodeJsArgument(tmpBody) & """,""" & EncodeJsArgument(tmpURL) & """)' />"
                 Result = Result & "<br><a href=""javascript:window.external.RemoveFromFavorite('" & tmpPostID & "');RemoveFavoriteItem('" & tmpPostID & "')"">Remove Me</a>"
                 Result = Result & "</div>" & vbCrLf
             Next
@@ -153,7 +153,7 @@ Module Favorites
                 tmpFullInfo = tmpFullInfo & "<b>City:</b> " & tmpCity & "<br>"
                 tmpFullInfo = tmpFullInfo & "<b>Location:</b> " & HtmlText(PostNode("location").InnerText) & "<br>"
                 tmpFullInfo = tmpFullInfo & "<b>Age/Price</b>: " & HtmlText(PostNode("age").InnerText) & "<br>"
-                tmpFullInfo = tmpFullInfo & "<b>Email:</b> " & tmpEmail & "</a>"
+                tmpFullInfo = tmpFullInfo & "<b>Email:</b> <a href=""mailto:" & HtmlText(getSubString(tmpEmail, "mailto:", """")) & """>" & HtmlText(tmpEmail.Substring(tmpEmail.IndexOf(">") + 1)) & "</a>"
 
                 tmpTitle = tmpTitle.Replace("'", "`").Replace("""", "``")
                 tmpBody = Replace(Replace(tmpBody.Replace("'", "`").Replace("""", "`"), vbLf, ""), vbCr, "").Replace("%22", "")
@@ -162,7 +162,7 @@ Module Favorites
                 Result = Result & "<div class='postnum'>" & NumIndex & "</div>"
                 Result = Result & "<div class='posttitle'><a target='_blank' href='" & tmpURL & "'>" & tmpTitle2 & "</a></div>"
                 Result = Result & "<div class='postpic'>"
-                Result = Result & "<img class='postthumb' src='" & tmpImgLink & "' alt='click me to see more - " & tmpTitle & " - " & tmpCity & "' onmouseover='this.style.border=""2px dashed #FF6600""' onmouseout='this.style.border=""2px dashed gray""' onclick='Y=mouseY();X=mouseX();ShowPreview2(this,""" & tmpTitle & """,""" & tmpImgLink & """,""" & tmpBody & """,""" & tmpURL & """)' />"
+                Result = Result & "<img class='postthumb' src='" & tmpImgLink & "' alt='click me to see more - " & tmpTitle & " - " & tmpCity & "' onmouseover='this.style.border=""2px dashed #FF6600""' onmouseout='this.style.border=""2px dashed gray""' onclick='Y=mouseY();X=mouseX();ShowPreview2(this,""" & EncodeJsArgument(tmpTitle) & """,""" & EncodeJsArgument(PostNode("image").InnerText) & """,""" & EncodeJsArgument(tmpBody) & """,""" & EncodeJsArgument(PostNode("link").InnerText) & """)' />"
                 Result = Result & "</div>"
                 Result = Result & "<div class='postsum'>" & tmpFullInfo & "</div>"
                 Result = Result & "<br><a href=""javascript:window.external.RemoveFromFavorite('" & tmpPostID & "');RemoveFavoriteItem('" & tmpPostID & "')"">Remove Me</a>"

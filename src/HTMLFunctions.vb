@@ -242,9 +242,9 @@ Module HTMLFunctions
     Public Function WriteSearchResult(ByVal filename As String, ByVal content As String, Optional ByVal OverWrite As Boolean = True) As Boolean
 
         Dim acnt As StreamWriter
-        ' The second StreamWriter argument means append, so the default True adds to an existing
-        ' file and False replaces it.
-        acnt = New StreamWriter(filename, OverWrite)
+        ' The second StreamWriter argument means append, so the default True replaces an existing
+        ' file and False adds to it.
+        acnt = New StreamWriter(filename, Not OverWrite)
         acnt.Write(content)
         acnt.Close()
         Return True
@@ -263,7 +263,7 @@ Module HTMLFunctions
     End Function
 
     ' Escapes a value for use inside a quoted JavaScript string placed in an HTML attribute.
-    Private Function EncodeJsArgument(ByVal value As String) As String
+    Public Function EncodeJsArgument(ByVal value As String) As String
         Dim sb As New StringBuilder()
         ' A Nothing value yields an empty JS string rather than an exception.
         If value Is Nothing Then Return ""

@@ -97,7 +97,7 @@ Module PictureInjection
             .SetAttribute("title", "click me for more detail about this craigslist post")
         End With
 
-
+        Return True
     End Function
 
     ''' <summary>
@@ -132,7 +132,7 @@ Module PictureInjection
         ' The anchor is updated first, so the rewritten parent HTML carries the thumbnail as well
         ' as the new links.
         anc.Parent.InnerHtml = anc.Parent.InnerHtml & PreviewLink
-
+        Return True
     End Function
 
 End Module

@@ -28,10 +28,10 @@ Module PublicGlobal
     ''' </summary>
     Public LinkREGEXPattern As String = "href\s*=\s*(?:""(?<1>[^""]*\d{5,}\.html)""|(?<1>\S+\d{5,}\.html))"
 
-    Public LinkTitleREGEXPattern As String = "href\s*=\s*(?:""(?<1>[^""]*\d{5,}\.html)"">(?:<2>[^""]*)</a>|(?<1>\S+\d{5,}\.html)>(?<2>\S+)</a>)"
+    Public LinkTitleREGEXPattern As String = "href\s*=\s*(?:""(?<1>[^""]*\d{5,}\.html)"">(?<2>[^""]*)</a>|(?<1>\S+\d{5,}\.html)>(?<2>\S+)</a>)"
 
 
-    Public IMGREGEXPattern As String = "src\s*=\s*(?:""(?<1>[^""]*jpg|gif|JPG|GIF)""|(?<1>\S+jpg|gif|JPG|GIF))"
+    Public IMGREGEXPattern As String = "src\s*=\s*(?:""(?<1>[^""]*(?:jpg|gif|JPG|GIF))""|(?<1>\S+(?:jpg|gif|JPG|GIF)))"
 
     ''' <summary>
     ''' Get All Tags found in the defined string
@@ -50,7 +50,7 @@ Module PublicGlobal
         ' When TagStart is missing, IndexOf gives -1, so the start is 3 for "<td" and the loop
         ' test fails.
         tmp_int_start = Taglength + HTML.IndexOf(TagStart)
-        While tmp_int_start > Taglength
+        While tmp_int_start >= Taglength
             tmp_str = ""
             ' Each item runs up to the next TagEnd. If no TagEnd follows, nothing more is added.
             tmp_int_end = HTML.IndexOf(TagEnd, tmp_int_start + 1)
@@ -243,6 +243,15 @@ Module PublicGlobal
 
         ' The layout follows the current culture. Only ":", " " and "/" become "-".
         Return Replace(Time.ToString.Replace(":", "-").Replace(" ", "-"), "/", "-")
+    End Function
+
+    ''' <summary>
+    ''' Quote a string for an XPath query, so that a quote in it can't end the literal early
+    ''' </summary>
+    Public Function XPathString(ByVal Value As String) As String
+        If Not Value.Contains("'") Then Return "'" & Value & "'"
+        If Not Value.Contains("""") Then Return """" & Value & """"
+        Return "concat('" & Value.Replace("'", "',""'"",'") & "')"
     End Function
 
     ''' <summary>

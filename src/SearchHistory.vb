@@ -73,15 +73,15 @@ Module SearchHistory
         End If
 
         SubcatNode = xmlDoc.CreateElement("subcat")
-        SubcatNode.InnerXml = "<![CDATA[" + QueryNameValueList.Item("subcattext") + "]]>"
+        SubcatNode.InnerText = QueryNameValueList.Item("subcattext")
         CatNode = xmlDoc.CreateElement("cat")
-        CatNode.InnerXml = "<![CDATA[" + QueryNameValueList.Item("cat") + "]]>"
+        CatNode.InnerText = QueryNameValueList.Item("cat")
         QueryNode = xmlDoc.CreateElement("query")
-        QueryNode.InnerXml = "<![CDATA[" + QueryNameValueList.Item("query") + "]]>"
+        QueryNode.InnerText = QueryNameValueList.Item("query")
         MinNode = xmlDoc.CreateElement("minask")
-        MinNode.InnerXml = "<![CDATA[" + QueryNameValueList.Item("minAsk") + "]]>"
+        MinNode.InnerText = QueryNameValueList.Item("minAsk")
         MaxNode = xmlDoc.CreateElement("maxask")
-        MaxNode.InnerXml = "<![CDATA[" + QueryNameValueList.Item("maxAsk") + "]]>"
+        MaxNode.InnerText = QueryNameValueList.Item("maxAsk")
         FileNode = xmlDoc.CreateElement("file")
         ' The file name is the key for this entry. The drop-down option value and the lookups in
         ' SetSearchCriteria and getSearchSummaryString all match on it.
@@ -155,8 +155,8 @@ Module SearchHistory
         HTMLDoc.DomDocument.parentWindow.ShowProgressWindow(False)
 
         ' Static keeps the last chosen value between clicks. A click that leaves the same entry
-        ' selected does not reload anything. Picking the placeholder first does nothing, because
-        ' it equals the initial "0".
+        ' selected does not reload anything. Picking the placeholder does nothing, since it names
+        ' no results file.
         Static oldval As Object = "0"
 
         selectedValue = ""
@@ -166,7 +166,7 @@ Module SearchHistory
         selectedValue = sender.DomElement(sender.DomElement.selectedIndex).value
 
 
-        If selectedValue <> oldval Then
+        If selectedValue <> oldval AndAlso selectedValue <> "0" Then
             oldval = selectedValue
             LoadHistoryResult(selectedValue, HTMLDoc)
             Main.WebBrowser1.Document.DomDocument.parentWindow.HideSection(True, "CriteriaBlock", "Cshowbutton")

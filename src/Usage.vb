@@ -18,7 +18,7 @@ Module Usage
         'Load the document.
         xmlDoc.Load(FilePath)
         'Create node listing
-        Dim link As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url='" & URL & "']")
+        Dim link As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url=" & XPathString(URL) & "]")
         'If the link doesn't exist, return FALSE
         If link Is Nothing Then Return False
         'Remove the desired node.
@@ -54,7 +54,7 @@ Module Usage
             xmlDoc.Load(FilePath)
         End If
         'Create node listing
-        Dim link As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url='" & URL & "']/count")
+        Dim link As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url=" & XPathString(URL) & "]/count")
         'If the link doesn't exist, add the node and set count to 1
         If link Is Nothing Then
             Dim added As XmlNode = xmlDoc.CreateElement("search")

@@ -29,7 +29,7 @@ Module XMLStrings
         ' two parses per link.
         xmlDoc.LoadXml(XMLCategoryString)
         ' The abbr is compared as the whole text, case-sensitively; "SSS" or "sss " find nothing.
-        Dim subcatnode As XmlNode = xmlDoc.SelectSingleNode("//cat/subcats/subcat[abbr='" & subcatstring & "']/name")
+        Dim subcatnode As XmlNode = xmlDoc.SelectSingleNode("//cat/subcats/subcat[abbr=" & XPathString(subcatstring) & "]/name")
         ' The found node keeps its owner document reachable, so its text stays readable after
         ' this.
         xmlDoc = Nothing
@@ -50,7 +50,7 @@ Module XMLStrings
         xmlDoc = New XmlDocument()
         xmlDoc.LoadXml(XMLCategoryString)
         ' Selects the subcat itself rather than its name, so the walk below can climb to the cat.
-        Dim subcatnode As XmlNode = xmlDoc.SelectSingleNode("//cat/subcats/subcat[abbr='" & subcatstring & "']")
+        Dim subcatnode As XmlNode = xmlDoc.SelectSingleNode("//cat/subcats/subcat[abbr=" & XPathString(subcatstring) & "]")
         xmlDoc = Nothing
         If Not subcatnode Is Nothing Then
             ' Goes from subcat to subcats to cat; the indexer returns the cat's first child

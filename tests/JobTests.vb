@@ -89,17 +89,23 @@ Public Class JobTests
         Using window As New MainWindow()
             window.OpenCategory(Category)
             window.Run(window.Link("A1000000001"))
+            window.Run(window.Link("A1000000002"))
             window.Press(window.Form.btnHome)
             window.Run(window.LinkNamed("Detailed view"))
+            ' The couch's title holds a quote as "&quot;": the preview call still gets four whole strings
+            Const WholeCall As String = "^Y=mouseY\(\);X=mouseX\(\);ShowPreview2\(this(,""[^""]*""){4}\)$"
+            Dim preview As Func(Of String) = Function() window.Form.WebBrowser1.Document.GetElementById("D1000000002").GetElementsByTagName("img")(0).GetAttribute("onclick")
+            Assert.Matches(WholeCall, preview())
             Dim detailed As String = window.Element("replace")
             Assert.Contains("<div class=""postnum"">1</div>", detailed)
             Assert.Contains("<b>Date:</b>  2026-12-15, 10:12AM PST<br>", detailed)
             Assert.Contains("<b>City:</b> sfbay<br>", detailed)
             Assert.Contains("<b>Location:</b>  oakland<br>", detailed)
             Assert.Contains("<b>Age/Price</b>: $150 (oakland)<br>", detailed)
-            Assert.Contains("sale-1000000001@craigslist.org</a>", detailed)
+            Assert.Contains("<b>Email:</b> <a href=""mailto:sale-1000000001@craigslist.org?subject=Trek mountain bike"">sale-1000000001@craigslist.org</a>", detailed)
             window.Run(window.LinkNamed("Simple view"))
             Assert.Contains("<img class=""thumb"" src=""http://images.craigslist.org/bike.jpg""", window.Element("replace"))
+            Assert.Matches(WholeCall, preview())
         End Using
     End Sub
 
