@@ -224,16 +224,16 @@ Module PublicGlobal
         Return tmpArray
     End Function
     ''' <summary>
-    ''' Combine all object of Array List into a string that separated by the seperator
+    ''' Combine all object of Array List into a string that separated by the separator
     ''' </summary>
-    Public Function getStringFromArrayList(ByRef Array As ArrayList, ByVal Seperator As String) As String
+    Public Function getStringFromArrayList(ByRef Array As ArrayList, ByVal Separator As String) As String
 
         Dim tmpObj As Object
         Dim tmpString As String = ""
         ' The separator follows every item, including the last. For example, {"a","b"} with ","
         ' gives "a,b,". An empty list gives "".
         For Each tmpObj In Array
-            tmpString &= CType(tmpObj, String) & Seperator
+            tmpString &= CType(tmpObj, String) & Separator
         Next
         Return tmpString
 

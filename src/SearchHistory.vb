@@ -35,7 +35,7 @@ Module SearchHistory
         Dim xmlDoc As XmlDocument
         Dim xmlEl As XmlElement
 
-        Dim RestultCountNode As XmlNode
+        Dim ResultCountNode As XmlNode
         Dim SubcatNode As XmlNode
         Dim CatNode As XmlNode
         Dim QueryNode As XmlNode
@@ -52,11 +52,11 @@ Module SearchHistory
 
         Dim newSearch As XmlElement = xmlDoc.CreateElement("search")
 
-        RestultCountNode = xmlDoc.CreateElement("totalresult")
+        ResultCountNode = xmlDoc.CreateElement("totalresult")
         ' The count comes from the global last result, not from an argument, so it must be set
         ' before this call.
-        RestultCountNode.InnerXml = PublicGlobal.CLSResult.ToString
-        newSearch.AppendChild(RestultCountNode)
+        ResultCountNode.InnerXml = PublicGlobal.CLSResult.ToString
+        newSearch.AppendChild(ResultCountNode)
 
         For Each City In Cities
             CityNode = xmlDoc.CreateElement("city")
@@ -279,7 +279,7 @@ Module SearchHistory
     Public Function SetSearchCriteria(ByRef HTMLDoc As HtmlDocument, ByVal XMLFileName As String) As String
 
         Dim Citystring As String = ""
-        Dim maxProce As String
+        Dim maxPrice As String
         Dim minPrice, cat, subcat, keyword, city As String
         Dim suboutput As String
 
@@ -308,7 +308,7 @@ Module SearchHistory
             subcat = subnode.InnerText
             keyword = keynode.InnerText
             minPrice = minnode.InnerText
-            maxProce = maxnode.InnerText
+            maxPrice = maxnode.InnerText
 
             Ecat = HTMLDoc.GetElementById("cat")
 
@@ -331,7 +331,7 @@ Module SearchHistory
                 eMin.DomElement.value = minPrice
             End If
             If eMax IsNot Nothing Then
-                eMax.DomElement.value = maxProce
+                eMax.DomElement.value = maxPrice
             End If
 
             ' All city boxes are cleared first, so only this entry's cities end up checked.
@@ -369,7 +369,7 @@ Module SearchHistory
 
 
         ' The count shown is the global current result, not the stored totalresult.
-        Return "<br><b>" + PublicGlobal.CLSResult.ToString + "</b> results from <b>" + WebUtility.HtmlEncode(subcat) + "</b> in the following cities<br><b>" + WebUtility.HtmlEncode(Citystring) + "</b><br>" + "With Keyword = <b>'" + WebUtility.HtmlEncode(keyword) + "'</b>, Min = <b>" + WebUtility.HtmlEncode(minPrice) + "</b> and Max = <b>" + WebUtility.HtmlEncode(maxProce) + "</b><br>"
+        Return "<br><b>" + PublicGlobal.CLSResult.ToString + "</b> results from <b>" + WebUtility.HtmlEncode(subcat) + "</b> in the following cities<br><b>" + WebUtility.HtmlEncode(Citystring) + "</b><br>" + "With Keyword = <b>'" + WebUtility.HtmlEncode(keyword) + "'</b>, Min = <b>" + WebUtility.HtmlEncode(minPrice) + "</b> and Max = <b>" + WebUtility.HtmlEncode(maxPrice) + "</b><br>"
 
     End Function
 
@@ -380,7 +380,7 @@ Module SearchHistory
 
 
         Dim Citystring As String = ""
-        Dim maxProce As String
+        Dim maxPrice As String
         Dim minPrice, cat, subcat, keyword, city As String
         Dim suboutput As String
 
@@ -407,7 +407,7 @@ Module SearchHistory
             subcat = Esubcat.InnerText
             keyword = Ekey.InnerText
             minPrice = Emin.InnerText
-            maxProce = Emax.InnerText
+            maxPrice = Emax.InnerText
 
 
             For Each Ecity In xmlnode.SelectNodes("city")
@@ -421,7 +421,7 @@ Module SearchHistory
         End If
         subcat = StrConv(subcat, VbStrConv.ProperCase)
 
-        Return "<br><b>" + PublicGlobal.CLSResult.ToString + "</b> results from <b>" + WebUtility.HtmlEncode(subcat) + "</b> in the following cities<br><b>" + WebUtility.HtmlEncode(Citystring) + "</b><br>" + "With Keyword = <b>'" + WebUtility.HtmlEncode(keyword) + "'</b>, Min = <b>" + WebUtility.HtmlEncode(minPrice) + "</b> and Max = <b>" + WebUtility.HtmlEncode(maxProce) + "</b><br>"
+        Return "<br><b>" + PublicGlobal.CLSResult.ToString + "</b> results from <b>" + WebUtility.HtmlEncode(subcat) + "</b> in the following cities<br><b>" + WebUtility.HtmlEncode(Citystring) + "</b><br>" + "With Keyword = <b>'" + WebUtility.HtmlEncode(keyword) + "'</b>, Min = <b>" + WebUtility.HtmlEncode(minPrice) + "</b> and Max = <b>" + WebUtility.HtmlEncode(maxPrice) + "</b><br>"
 
     End Function
 
