@@ -126,7 +126,7 @@ Module Favorites
         Dim tmpPostID As String
         Dim tmpTitle As String
         Dim tmpEmail As String
-        Dim tmpTitle2 As String
+        Dim tmpHtmlTitle As String
         Dim tmpFullInfo As String
         Dim tmpAdBoxNum As Integer = 0
         For Each tmpSubcat In UniqueSubCats
@@ -141,7 +141,7 @@ Module Favorites
             Dim NumIndex As Integer = 0
             For Each PostNode In FavoriteDoc.SelectNodes("//post[subcat='" & tmpSubcat & "']")
                 tmpTitle = PostNode("title").InnerText
-                tmpTitle2 = HtmlText(tmpTitle)
+                tmpHtmlTitle = HtmlText(tmpTitle)
                 tmpImgLink = HtmlText(PostNode("image").InnerText)
                 tmpURL = HtmlText(PostNode("link").InnerText)
                 tmpBody = PostNode("body").InnerText
@@ -160,7 +160,7 @@ Module Favorites
                 NumIndex = NumIndex + 1
                 Result = Result & "<div class='onepost' id='D" & tmpPostID & "'>"
                 Result = Result & "<div class='postnum'>" & NumIndex & "</div>"
-                Result = Result & "<div class='posttitle'><a target='_blank' href='" & tmpURL & "'>" & tmpTitle2 & "</a></div>"
+                Result = Result & "<div class='posttitle'><a target='_blank' href='" & tmpURL & "'>" & tmpHtmlTitle & "</a></div>"
                 Result = Result & "<div class='postpic'>"
                 Result = Result & "<img class='postthumb' src='" & tmpImgLink & "' alt='click me to see more - " & tmpTitle & " - " & tmpCity & "' onmouseover='this.style.border=""2px dashed #FF6600""' onmouseout='this.style.border=""2px dashed gray""' onclick='Y=mouseY();X=mouseX();ShowPreview2(this,""" & EncodeJsArgument(tmpTitle) & """,""" & EncodeJsArgument(PostNode("image").InnerText) & """,""" & EncodeJsArgument(tmpBody) & """,""" & EncodeJsArgument(PostNode("link").InnerText) & """)' />"
                 Result = Result & "</div>"

@@ -9,8 +9,8 @@ Module HTMLFunctions
         Dim result As String = ""
         Dim imageURL As String
         Dim clPostLink, bodyContent, clPostEmail, postCity As String
-        Dim image_index, postIndex As Integer
-        Dim postHeader, postPrice As String
+        Dim adboxIndex, postIndex As Integer
+        Dim postHeader, postTitle As String
         Dim postSummaryHTML As String
 
         Dim xmlCLSR As Xml.XmlDocument
@@ -28,7 +28,7 @@ Module HTMLFunctions
         CLSResult = CInt(poststr)
 
         postIndex = 1
-        image_index = 1
+        adboxIndex = 1
         ' Every post element must have title, image, link, body, email, city, createtime, location
         ' and age children. A missing child makes the indexer return Nothing and the InnerText
         ' call throws.
@@ -36,7 +36,7 @@ Module HTMLFunctions
             postHeader = xmlnode("title").InnerText
             ' Keeps the raw title for the HTML-encoded heading, before quote replacement alters
             ' postHeader.
-            postPrice = postHeader
+            postTitle = postHeader
             imageURL = xmlnode("image").InnerText
             clPostLink = xmlnode("link").InnerText
             bodyContent = xmlnode("body").InnerText
@@ -66,7 +66,7 @@ Module HTMLFunctions
             'post number part
             result = result & "<div class='postnum'>" & postIndex & "</div>"
             'post header part
-            result = result & "<div class='posttitle'>" & WebUtility.HtmlEncode(postPrice) & "</div>"
+            result = result & "<div class='posttitle'>" & WebUtility.HtmlEncode(postTitle) & "</div>"
 
             'post image
             result = result & "<div class='postpic' " _
@@ -88,16 +88,16 @@ Module HTMLFunctions
             ' A sponsor box follows every 10th post, numbered from 1. For example, 25 posts give
             ' adbox_1 after post 10 and adbox_2 after post 20.
             If postIndex Mod 10 = 0 Then
-                result = result & "<div class='onepost' id='adbox_" & image_index & "'>"
+                result = result & "<div class='onepost' id='adbox_" & adboxIndex & "'>"
                 'post number part
-                result = result & "<div class='postnum'>A" & image_index & "</div>"
+                result = result & "<div class='postnum'>A" & adboxIndex & "</div>"
                 'post header part
                 result = result & "<div class='posttitle'>Sponsor Advertisement</div>"
 
-                result = result & "<div class='postadcontent' id='adcontent_" & image_index & "'>" & "AdContent" & "</div>"
+                result = result & "<div class='postadcontent' id='adcontent_" & adboxIndex & "'>" & "AdContent" & "</div>"
 
                 result = result & "</div>" & vbCrLf
-                image_index = image_index + 1
+                adboxIndex = adboxIndex + 1
             End If
             postIndex = postIndex + 1
 
@@ -108,8 +108,8 @@ Module HTMLFunctions
 
     Public Function generateSearchResultHTML(ByVal filename As String) As String
         Dim result As String = ""
-        Dim cl_id, bodyContent, imageURL, clPostLink, postCity, postAge As String
-        Dim image_index As Integer = 1
+        Dim cl_id, bodyContent, imageURL, clPostLink, postCity, postTitle As String
+        Dim adboxIndex As Integer = 1
         Dim postIndex As Integer = 1
 
         result = ""
@@ -129,24 +129,24 @@ Module HTMLFunctions
         ' Each post must also have an id child, which names the item's div and is passed to both
         ' removal calls.
         For Each xmlnode In xmlCLSR.SelectNodes("//post")
-            postAge = xmlnode("title").InnerText
+            postTitle = xmlnode("title").InnerText
             imageURL = xmlnode("image").InnerText
             clPostLink = xmlnode("link").InnerText
             bodyContent = xmlnode("body").InnerText
             postCity = xmlnode("city").InnerText
             cl_id = xmlnode("id").InnerText
 
-            postAge = postAge.Replace("'", "`").Replace(Chr(34), "``")
+            postTitle = postTitle.Replace("'", "`").Replace(Chr(34), "``")
             bodyContent = Replace(Replace(bodyContent.Replace("'", "`").Replace(Chr(34), "`"), Chr(10), ""), Chr(13), "")
 
             result = result & "<div class='item' " & "id='D" & WebUtility.HtmlEncode(cl_id) & "'" & ">" & vbCrLf
             result = result & "<img class='thumb' " _
                                 & "src='" & WebUtility.HtmlEncode(imageURL) & "' " _
-                                & "alt='click me to see more - " & WebUtility.HtmlEncode(postAge) & " - " & WebUtility.HtmlEncode(postCity) & "' " _
+                                & "alt='click me to see more - " & WebUtility.HtmlEncode(postTitle) & " - " & WebUtility.HtmlEncode(postCity) & "' " _
                                 & "onmouseover='this.style.border=""2px dashed #FF6600""' " _
                                 & "onmouseout='this.style.border=""2px dashed gray""' " _
                                 & "onclick='Y=mouseY();X=mouseX();" _
-                                & "ShowPreview2(this,""" & EncodeJsArgument(postAge) & """,""" & EncodeJsArgument(imageURL) & """,""" & EncodeJsArgument(bodyContent) & """,""" & EncodeJsArgument(clPostLink) & """)' />"
+                                & "ShowPreview2(this,""" & EncodeJsArgument(postTitle) & """,""" & EncodeJsArgument(imageURL) & """,""" & EncodeJsArgument(bodyContent) & """,""" & EncodeJsArgument(clPostLink) & """)' />"
             ' The host's RemoveFromFavorite runs first, then the page script removes the item's
             ' div using the same id.
             result = result & "<br><a href=""javascript:window.external.RemoveFromFavorite('" & EncodeJsArgument(cl_id) & "');" & "RemoveFavoriteItem('" & EncodeJsArgument(cl_id) & "')"">Remove Me</a>"
@@ -155,9 +155,9 @@ Module HTMLFunctions
             ' An empty ad box follows every 30th favourite. Its ids count from adbox_1, as in the
             ' search-result page.
             If postIndex Mod 30 = 0 Then
-                result = result & "<div class='onepost' id='adbox_" & image_index & "'>"
+                result = result & "<div class='onepost' id='adbox_" & adboxIndex & "'>"
                 result = result & "</div>" & vbCrLf
-                image_index = image_index + 1
+                adboxIndex = adboxIndex + 1
             End If
             postIndex = postIndex + 1
         Next
@@ -241,12 +241,12 @@ Module HTMLFunctions
 
     Public Function WriteSearchResult(ByVal filename As String, ByVal content As String, Optional ByVal OverWrite As Boolean = True) As Boolean
 
-        Dim acnt As StreamWriter
+        Dim writer As StreamWriter
         ' The second StreamWriter argument means append, so the default True replaces an existing
         ' file and False adds to it.
-        acnt = New StreamWriter(filename, Not OverWrite)
-        acnt.Write(content)
-        acnt.Close()
+        writer = New StreamWriter(filename, Not OverWrite)
+        writer.Write(content)
+        writer.Close()
         Return True
     End Function
 

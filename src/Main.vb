@@ -21,7 +21,7 @@ Imports System.Xml.XPath
     Public JsURL As String
 
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Main_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Grab the application path
         MainPath = Application.StartupPath & "\"
@@ -30,11 +30,11 @@ Imports System.Xml.XPath
         XMLPath = MainPath & "xml\"
 
         ' Create the XML Directory
-        Dim XMLFo As New DirectoryInfo(XMLPath)
+        Dim XMLFolder As New DirectoryInfo(XMLPath)
 
         ' Check if the XML dir exists
-        If XMLFo.Exists = False Then
-            XMLFo.Create()
+        If XMLFolder.Exists = False Then
+            XMLFolder.Create()
         End If
 
         ' Home URL link
@@ -308,13 +308,13 @@ Imports System.Xml.XPath
             CityFetchWorker.Subcat = Subcat
 
             ' Add it to the thread
-            Dim CityFetches As New System.Threading.Thread(AddressOf CityFetchWorker.CityFetch)
+            Dim CityFetchThread As New System.Threading.Thread(AddressOf CityFetchWorker.CityFetch)
 
             ' Add thread to the CityFetchers arraylist
-            CityFetchers.Add(CityFetches)
+            CityFetchers.Add(CityFetchThread)
 
             ' Start the thread that need to open a post link and fetch the image to display
-            CityFetches.Start()
+            CityFetchThread.Start()
 
         Next
 
@@ -326,7 +326,7 @@ Imports System.Xml.XPath
 
     End Function
 
-    Private Sub CityFetch_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckCityFetcher.Tick
+    Private Sub CheckCityFetcher_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckCityFetcher.Tick
 
         ' First, check how many cityfetches we have at all
         Dim TotalFetchers As Integer = CityFetchers.Count

@@ -109,8 +109,8 @@ Module PictureInjection
         Dim anc As HtmlElement = PublicGlobal.Anchors(CLPost.ID)
         If anc.InnerHtml.Contains("clbrowserthumb") Then Return False
         Dim PreviewLink As String
-        Dim tmpstr As String
-        Dim tmpstr2 As String
+        Dim tmpBody As String
+        Dim tmpTitle As String
 
         With anc
             .InnerHtml = String.Concat("<img class='clbrowserthumb' src='", WebUtility.HtmlEncode(CLPost.Image), "'onmouseover=""Y=mouseY();X=mouseX();ShowFullSizePicture('", EncodeJsString(CLPost.Image), "')""onmouseout='HideFullSizePicture()'>", anc.InnerHtml)
@@ -118,13 +118,13 @@ Module PictureInjection
         End With
 
 
-        tmpstr = CLPost.Body
-        tmpstr2 = CLPost.Title
-        tmpstr2 = tmpstr2.Replace("'", "`").Replace("""", "`")
+        tmpBody = CLPost.Body
+        tmpTitle = CLPost.Title
+        tmpTitle = tmpTitle.Replace("'", "`").Replace("""", "`")
         ' Quotes become backticks, and CR, LF and "%22" are removed before JS encoding.
-        tmpstr = Replace(Replace(tmpstr.Replace("'", "`").Replace("""", "`"), Chr(10), ""), Chr(13), "").Replace("%22", "")
+        tmpBody = Replace(Replace(tmpBody.Replace("'", "`").Replace("""", "`"), Chr(10), ""), Chr(13), "").Replace("%22", "")
 
-        PreviewLink = "&nbsp;&nbsp;|&nbsp;<a href='javascript:ShowPreview2(""" & EncodeJsString(tmpstr2) & """,""" & EncodeJsString(CLPost.Image) & """,""" & EncodeJsString(tmpstr) & """,""" & EncodeJsString(CLPost.Link) & """)' title='Preview This Ad'>Preview</a>"
+        PreviewLink = "&nbsp;&nbsp;|&nbsp;<a href='javascript:ShowPreview2(""" & EncodeJsString(tmpTitle) & """,""" & EncodeJsString(CLPost.Image) & """,""" & EncodeJsString(tmpBody) & """,""" & EncodeJsString(CLPost.Link) & """)' title='Preview This Ad'>Preview</a>"
         PreviewLink &= "&nbsp;|&nbsp;<a id=""A" & WebUtility.HtmlEncode(CLPost.ID) & """ href=""javascript:window.external.Add2Favorite('" & EncodeJsString(CLPost.ID) & "');AfterAdd2Favorite('" & EncodeJsString(CLPost.ID) & "')"" title='Add This Ad To CLBrowser Homepage Favorite Section'>Add to favorite</a>"
         PreviewLink &= "&nbsp;|&nbsp;<a target=""_blank"" href=""" & WebUtility.HtmlEncode(anc.GetAttribute("href").ToString) & """ title='Open This Ad In A New Window'>New window</a>"
         PreviewLink &= "&nbsp;|&nbsp;"

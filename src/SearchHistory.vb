@@ -112,9 +112,9 @@ Module SearchHistory
     Public Function BuildHistoryList(ByRef HTMLDoc As HtmlDocument) As Boolean
 
         Dim StrSelect As String = "<select id='historylist' class='history'><option value='0'>view previous search</option>"
-        Dim elOld As HtmlElement
-        elOld = HTMLDoc.GetElementById("history")
-        If elOld IsNot Nothing Then
+        Dim HistoryElement As HtmlElement
+        HistoryElement = HTMLDoc.GetElementById("history")
+        If HistoryElement IsNot Nothing Then
 
             Dim histdoc As XmlDocument
             Dim searchItem As XmlNode
@@ -135,7 +135,7 @@ Module SearchHistory
                 StrSelect = StrSelect + "<option value='" + WebUtility.HtmlEncode(selector) + "'>" + WebUtility.HtmlEncode(totalRes) + " " + WebUtility.HtmlEncode(text) + " : " + WebUtility.HtmlEncode(time) + " - " + WebUtility.HtmlEncode(city) + "</option>"
             Next
 
-            elOld.DomElement.innerHTML = StrSelect + "</select>"
+            HistoryElement.DomElement.innerHTML = StrSelect + "</select>"
 
         End If
 
@@ -178,14 +178,14 @@ Module SearchHistory
 
     Public Function LoadHistoryResult(ByVal XMLFileName As String, ByRef HTMLDoc As HtmlDocument) As Boolean
 
-        Dim e1 As HtmlElement
-        Dim e2 As HtmlElement
+        Dim ResultElement As HtmlElement
+        Dim SummaryElement As HtmlElement
 
         Dim Output As String
 
-        e1 = HTMLDoc.GetElementById("replace")
-        e2 = HTMLDoc.GetElementById("clresult-summary")
-        If e1 IsNot Nothing Then
+        ResultElement = HTMLDoc.GetElementById("replace")
+        SummaryElement = HTMLDoc.GetElementById("clresult-summary")
+        If ResultElement IsNot Nothing Then
             HTMLDoc.DomDocument.parentWindow.ShowResultWindow(True)
 
             Output = ""
@@ -193,8 +193,8 @@ Module SearchHistory
             ' The path is joined with no separator added, so XMLPath must end with one. The
             ' results are built before the criteria are restored.
             Output = generateSearchResultHTML(PublicGlobal.XMLPath + XMLFileName)
-            e2.InnerHtml = SetSearchCriteria(HTMLDoc, XMLFileName)
-            e1.InnerHtml = Output
+            SummaryElement.InnerHtml = SetSearchCriteria(HTMLDoc, XMLFileName)
+            ResultElement.InnerHtml = Output
         End If
 
     End Function
@@ -283,7 +283,7 @@ Module SearchHistory
         Dim minPrice, cat, subcat, keyword, city As String
         Dim suboutput As String
 
-        Dim e, Ecat, EXML, Ecity, eMin, eMax, eKey, eSubCat As HtmlElement
+        Dim e, Ecat, EXML, eKey, eMin, eMax, eSubCat As HtmlElement
 
         Dim xmlDoc As XmlDocument
 
@@ -315,17 +315,16 @@ Module SearchHistory
             If Ecat IsNot Nothing Then
                 ' The saved category is option text, so the index is looked up by text. Firing
                 ' onchange runs the page's own handler, as a user selection would.
-                Ecat.DomElement.selectedIndex = getSelectIndexByValue(cat, Ecat)
+                Ecat.DomElement.selectedIndex = getSelectIndexByText(cat, Ecat)
                 Ecat.InvokeMember("onchange")
             End If
 
-            ' Ecity holds the keyword box (id "query"), not a city.
-            Ecity = HTMLDoc.GetElementById("query")
+            eKey = HTMLDoc.GetElementById("query")
             eMin = HTMLDoc.GetElementById("min")
             eMax = HTMLDoc.GetElementById("max")
 
-            If Ecity IsNot Nothing Then
-                Ecity.DomElement.value = keyword
+            If eKey IsNot Nothing Then
+                eKey.DomElement.value = keyword
             End If
             If eMin IsNot Nothing Then
                 eMin.DomElement.value = minPrice
@@ -426,10 +425,9 @@ Module SearchHistory
     End Function
 
     ''' <summary>
-    ''' Despite the name, this compares option text, not value. It returns the first match, or -1 if
-    ''' none matches.
+    ''' Compares option text, not value. It returns the first match, or -1 if none matches.
     ''' </summary>
-    Public Function getSelectIndexByValue(ByVal Value As String, ByVal SelectBox As HtmlElement) As Integer
+    Public Function getSelectIndexByText(ByVal Value As String, ByVal SelectBox As HtmlElement) As Integer
 
         Dim intidx As Object
         Dim i As Integer

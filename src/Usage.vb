@@ -54,15 +54,15 @@ Module Usage
             xmlDoc.Load(FilePath)
         End If
         'Create node listing
-        Dim link As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url=" & XPathString(URL) & "]/count")
+        Dim countNode As XmlNode = xmlDoc.SelectSingleNode("//craigslist/searches/search[url=" & XPathString(URL) & "]/count")
         'If the link doesn't exist, add the node and set count to 1
-        If link Is Nothing Then
+        If countNode Is Nothing Then
             Dim added As XmlNode = xmlDoc.CreateElement("search")
             added.InnerXml = "<url><![CDATA[" & URL & "]]></url><count>1</count>"
             xmlDoc.SelectSingleNode("//craigslist/searches").AppendChild(added)
         Else
             'Otherwise, increment the value
-            link.InnerXml = CStr(Convert.ToInt32(link.InnerText) + 1)
+            countNode.InnerXml = CStr(Convert.ToInt32(countNode.InnerText) + 1)
         End If
         'Save and return true
         xmlDoc.Save(FilePath)
@@ -89,9 +89,9 @@ Module Usage
         searches = 0
 
         'For each "count", add to the total count and increment the number of searches
-        Dim link As XmlNode
-        For Each link In xmlDoc.SelectNodes("//count")
-            total += Convert.ToDouble(link.InnerXml)
+        Dim countNode As XmlNode
+        For Each countNode In xmlDoc.SelectNodes("//count")
+            total += Convert.ToDouble(countNode.InnerXml)
             searches += 1
         Next
 
