@@ -21,11 +21,9 @@ Module HTMLFunctions
         Dim xnodelist As Xml.XmlNodeList
         xnodelist = xmlCLSR.SelectNodes("//post")
 
-        Dim poststr As String
-        poststr = xnodelist.Count.ToString
         ' Sets the shared post count before any HTML is built. A file without posts gives 0 and an
         ' empty string.
-        CLSResult = CInt(poststr)
+        CLSResult = xnodelist.Count
 
         postIndex = 1
         adboxIndex = 1
@@ -122,9 +120,7 @@ Module HTMLFunctions
         Dim xnodelist As Xml.XmlNodeList
         xnodelist = xmlCLSR.SelectNodes("//post")
 
-        Dim poststr As String
-        poststr = xnodelist.Count.ToString
-        CLSResult = CInt(poststr)
+        CLSResult = xnodelist.Count
 
         ' Each post must also have an id child, which names the item's div and is passed to both
         ' removal calls.

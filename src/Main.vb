@@ -339,7 +339,6 @@ Imports System.Xml.XPath
 
         ' handle cases where we may have a fetch to monitor
         Dim TotalStopped As Integer = 0
-        Dim TotalFetching As Integer = 0
         Dim AnyFound As Boolean = False
 
         ' loop through all active fetch threads and look for any still pending
@@ -349,7 +348,6 @@ Imports System.Xml.XPath
             If t.ThreadState = ThreadState.Stopped Then
                 TotalStopped = TotalStopped + 1
             Else
-                TotalFetching = TotalFetching + 1
                 AnyFound = True
             End If
 
@@ -360,9 +358,6 @@ Imports System.Xml.XPath
 
             ' disable the timer to look for completed threads
             CheckCityFetcher.Enabled = False
-
-            Dim CurrentTime As String = getStringFromTime(Now())
-            Dim _XMLFileName As String = "CLBResult-" & CurrentTime & ".xml"
 
             ' Set the end time
             EndTime = Now()

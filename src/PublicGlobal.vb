@@ -77,10 +77,9 @@ Module PublicGlobal
         _Match = thisReg.Match(HTMLString)
         ' This only ever reads the first match. The result is group 1 of that match, or "" when
         ' nothing matches.
-        Do While _Match.Success
+        If _Match.Success Then
             tmpStr = _Match.Groups(1).Value
-            Return tmpStr
-        Loop
+        End If
         Return tmpStr
     End Function
 
@@ -108,8 +107,7 @@ Module PublicGlobal
         _Match = thisReg.Match(HTMLString)
         Do While _Match.Success
             tmpStr = _Match.Groups(1).Value
-            If tmpStr.Contains(ExtraString) = True Then
-            Else
+            If Not tmpStr.Contains(ExtraString) Then
                 tmpStr = ExtraString & tmpStr
             End If
             Array.Add(tmpStr)
@@ -188,11 +186,7 @@ Module PublicGlobal
             Array.Add(tmp_str1, tmp_str2)
         Next
         ' For example, "p?a=1&b=2" into an empty list with ArrayLength 2 returns True.
-        If Array.Count = ArrayLength Then
-            Return True
-        Else
-            Return False
-        End If
+        Return Array.Count = ArrayLength
 
 
     End Function

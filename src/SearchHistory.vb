@@ -206,7 +206,7 @@ Module SearchHistory
     ''' </summary>
     Public Function GetSearchCriteria(ByRef HTMLDoc As HtmlDocument, ByRef QueryNameValueList As SortedList(Of String, String)) As ArrayList
 
-        Dim e, ElementCity, ElementCat As HtmlElement
+        Dim e, ElementCat As HtmlElement
         Dim ElementKeyword As HtmlElement = HTMLDoc.GetElementById("query")
         Dim ElementMin As HtmlElement = HTMLDoc.GetElementById("min")
         Dim ElementMax As HtmlElement = HTMLDoc.GetElementById("max")
@@ -283,7 +283,7 @@ Module SearchHistory
         Dim minPrice, cat, subcat, keyword, city As String
         Dim suboutput As String
 
-        Dim e, Ecat, EXML, eKey, eMin, eMax, eSubCat As HtmlElement
+        Dim e, Ecat, eKey, eMin, eMax, eSubCat As HtmlElement
 
         Dim xmlDoc As XmlDocument
 
@@ -381,7 +381,6 @@ Module SearchHistory
         Dim Citystring As String = ""
         Dim maxPrice As String
         Dim minPrice, cat, subcat, keyword, city As String
-        Dim suboutput As String
 
         Dim Ecity As XmlNode
         Dim Ecat As XmlNode

@@ -117,11 +117,9 @@ Module Usage
         searchnumber = CInt(GetAverageCount(FilePath) - 1) 'Subtract one for good measure
         xmlDoc.Load(FilePath)
 
-        'Variables to calculate average
+        'Variables to list the searches
         Dim searchNodes As XmlNodeList
-        Dim total As Double
         Dim Count As Integer
-        total = 0
         Count = 0
 
         Dim link As XmlNode
