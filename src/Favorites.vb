@@ -39,7 +39,7 @@ Module Favorites
         End If
     End Sub
 
-    Function FavoriteGetUniqueFieldValues(ByVal Field As String) As Object
+    Function FavoriteGetUniqueFieldValues(ByVal Field As String) As ArrayList
         Dim FavoriteDoc As New XmlDocument With {.XmlResolver = Nothing}
         Dim FavoriteFileInfo As New FileInfo(FavoriteFilePath)
         If Not (FavoriteFileInfo.Exists) Then
@@ -67,7 +67,7 @@ Module Favorites
             Return ""
         End If
         FavoriteDoc.Load(FavoriteFilePath)
-        Dim UniqueSubCats As ArrayList = DirectCast(FavoriteGetUniqueFieldValues("subcat"), ArrayList)
+        Dim UniqueSubCats As ArrayList = FavoriteGetUniqueFieldValues("subcat")
         Dim tmpSubcat As String
         Dim tmpCity As String
         Dim tmpBody As String
@@ -117,7 +117,7 @@ Module Favorites
             Return ""
         End If
         FavoriteDoc.Load(FavoriteFilePath)
-        Dim UniqueSubCats As ArrayList = DirectCast(FavoriteGetUniqueFieldValues("subcat"), ArrayList)
+        Dim UniqueSubCats As ArrayList = FavoriteGetUniqueFieldValues("subcat")
         Dim tmpSubcat As String
         Dim tmpCity As String
         Dim tmpBody As String

@@ -92,7 +92,7 @@ Imports System.Xml.XPath
             End If
 
             ' Create a temp sortedlist to add the anchors that was not injected and fetched already.....
-            Dim tmpAnchors As New SortedList(Of String, Windows.Forms.HtmlElement)
+            Dim tmpAnchors As New SortedList(Of String, HtmlElement)
 
             ' Create the available Anchor list base on craigslist websites.
             Anchors = PictureInjection.GetCurrentDocAnchors(WebBrowser1.Document)

@@ -126,7 +126,7 @@ Module PictureInjection
 
         PreviewLink = "&nbsp;&nbsp;|&nbsp;<a href='javascript:ShowPreview2(""" & EncodeJsString(tmpTitle) & """,""" & EncodeJsString(CLPost.Image) & """,""" & EncodeJsString(tmpBody) & """,""" & EncodeJsString(CLPost.Link) & """)' title='Preview This Ad'>Preview</a>"
         PreviewLink &= "&nbsp;|&nbsp;<a id=""A" & WebUtility.HtmlEncode(CLPost.ID) & """ href=""javascript:window.external.Add2Favorite('" & EncodeJsString(CLPost.ID) & "');AfterAdd2Favorite('" & EncodeJsString(CLPost.ID) & "')"" title='Add This Ad To CLBrowser Homepage Favorite Section'>Add to favorite</a>"
-        PreviewLink &= "&nbsp;|&nbsp;<a target=""_blank"" href=""" & WebUtility.HtmlEncode(anc.GetAttribute("href").ToString) & """ title='Open This Ad In A New Window'>New window</a>"
+        PreviewLink &= "&nbsp;|&nbsp;<a target=""_blank"" href=""" & WebUtility.HtmlEncode(anc.GetAttribute("href")) & """ title='Open This Ad In A New Window'>New window</a>"
         PreviewLink &= "&nbsp;|&nbsp;"
 
         ' The anchor is updated first, so the rewritten parent HTML carries the thumbnail as well

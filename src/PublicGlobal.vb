@@ -227,7 +227,7 @@ Module PublicGlobal
         ' The separator follows every item, including the last. For example, {"a","b"} with ","
         ' gives "a,b,". An empty list gives "".
         For Each tmpObj In Array
-            tmpString &= CType(tmpObj, String) & Separator
+            tmpString &= tmpObj & Separator
         Next
         Return tmpString
 

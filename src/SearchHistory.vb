@@ -157,7 +157,7 @@ Module SearchHistory
         ' Static keeps the last chosen value between clicks. A click that leaves the same entry
         ' selected does not reload anything. Picking the placeholder does nothing, since it names
         ' no results file.
-        Static oldval As Object = "0"
+        Static oldval As String = "0"
 
         selectedValue = ""
 
@@ -428,7 +428,7 @@ Module SearchHistory
     ''' </summary>
     Public Function getSelectIndexByText(ByVal Value As String, ByVal SelectBox As HtmlElement) As Integer
 
-        Dim intidx As Object
+        Dim intidx As Integer
         Dim i As Integer
         intidx = -1
 
