@@ -50,9 +50,9 @@ Module HTMLFunctions
 
             ' Apostrophes become a backtick and double quotes two backticks before the value is
             ' also JS-escaped.
-            postHeader = postHeader.Replace("'", "`").Replace(Chr(34), "``")
+            postHeader = postHeader.Replace("'", "`").Replace("""", "``")
             ' Line breaks are removed so the body fits on one line in the preview call.
-            bodyContent = Replace(Replace(bodyContent.Replace("'", "`").Replace(Chr(34), "`"), Chr(10), ""), Chr(13), "")
+            bodyContent = Replace(Replace(bodyContent.Replace("'", "`").Replace("""", "`"), vbLf, ""), vbCr, "")
             ' Case-sensitive, so only lowercase "src=" in the body gains the full class.
             bodyContent = Replace(bodyContent, "src=", "class=full src=")
 
@@ -132,8 +132,8 @@ Module HTMLFunctions
             postCity = xmlnode("city").InnerText
             cl_id = xmlnode("id").InnerText
 
-            postTitle = postTitle.Replace("'", "`").Replace(Chr(34), "``")
-            bodyContent = Replace(Replace(bodyContent.Replace("'", "`").Replace(Chr(34), "`"), Chr(10), ""), Chr(13), "")
+            postTitle = postTitle.Replace("'", "`").Replace("""", "``")
+            bodyContent = Replace(Replace(bodyContent.Replace("'", "`").Replace("""", "`"), vbLf, ""), vbCr, "")
 
             result = result & "<div class='item' " & "id='D" & WebUtility.HtmlEncode(cl_id) & "'" & ">" & vbCrLf
             result = result & "<img class='thumb' " _
@@ -267,7 +267,7 @@ Module HTMLFunctions
             Select Case c
                 Case "\"c
                     sb.Append("\\")
-                Case """"c, "'"c, "<"c, ">"c, "&"c, "%"c, ChrW(10), ChrW(13), ChrW(&H2028), ChrW(&H2029)
+                Case """"c, "'"c, "<"c, ">"c, "&"c, "%"c, ControlChars.Lf, ControlChars.Cr, ChrW(&H2028), ChrW(&H2029)
                     sb.Append("\u").Append(AscW(c).ToString("x4"))
                 Case Else
                     sb.Append(c)

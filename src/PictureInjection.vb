@@ -122,7 +122,7 @@ Module PictureInjection
         tmpTitle = CLPost.Title
         tmpTitle = tmpTitle.Replace("'", "`").Replace("""", "`")
         ' Quotes become backticks, and CR, LF and "%22" are removed before JS encoding.
-        tmpBody = Replace(Replace(tmpBody.Replace("'", "`").Replace("""", "`"), Chr(10), ""), Chr(13), "").Replace("%22", "")
+        tmpBody = Replace(Replace(tmpBody.Replace("'", "`").Replace("""", "`"), vbLf, ""), vbCr, "").Replace("%22", "")
 
         PreviewLink = "&nbsp;&nbsp;|&nbsp;<a href='javascript:ShowPreview2(""" & EncodeJsString(tmpTitle) & """,""" & EncodeJsString(CLPost.Image) & """,""" & EncodeJsString(tmpBody) & """,""" & EncodeJsString(CLPost.Link) & """)' title='Preview This Ad'>Preview</a>"
         PreviewLink &= "&nbsp;|&nbsp;<a id=""A" & WebUtility.HtmlEncode(CLPost.ID) & """ href=""javascript:window.external.Add2Favorite('" & EncodeJsString(CLPost.ID) & "');AfterAdd2Favorite('" & EncodeJsString(CLPost.ID) & "')"" title='Add This Ad To CLBrowser Homepage Favorite Section'>Add to favorite</a>"

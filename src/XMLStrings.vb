@@ -16,7 +16,7 @@ Module XMLStrings
     ''' becomes "ab". Spaces are kept.
     ''' </summary>
     Public Function UnformatXML(ByVal xmlstring As String) As String
-        Return xmlstring.Replace(Chr(10), "").Replace(Chr(13), "").Replace(Chr(9), "")
+        Return xmlstring.Replace(vbLf, "").Replace(vbCr, "").Replace(vbTab, "")
     End Function
 
     ''' <summary>
